@@ -1,0 +1,21 @@
+-- Sample IVTI catalogue for the tests and for trying VLAN on this machine. Every address lies in
+-- 127.0.0.0/8, since -p really pings them.
+INSERT INTO T_UBICACIONESSAP VALUES ('E-3600', 'Centro de Proceso de Datos 3C');
+INSERT INTO T_UBICACIONESSAP VALUES ('E-2978', 'Centro de Proceso de Datos JC');
+
+INSERT INTO T_VLAN VALUES (1, 110, 'E-3600', 'Servidores de aplicaciones 3C', '127.0.1.0', '01111111000000000000000100000000', 24, '255.255.255.0', '127.0.1.1', '127.0.1.254', '01111111000000000000000111111110', '127.0.1.255', '127.0.1.1', '127.0.1.2');
+INSERT INTO T_VLAN VALUES (2, 110, 'E-2978', 'Servidores de aplicaciones JC', '127.0.2.0', '01111111000000000000001000000000', 25, '255.255.255.128', '127.0.2.1', '127.0.2.126', '01111111000000000000001001111110', '127.0.2.127', '127.0.2.1', '127.0.2.2');
+INSERT INTO T_VLAN VALUES (3, 120, 'E-3600', 'Servidores de infraestructura 3C', '127.0.0.0', '01111111000000000000000000000000', 24, '255.255.255.0', '127.0.0.1', '127.0.0.254', '01111111000000000000000011111110', '127.0.0.255', '127.0.0.250', '127.0.0.251');
+
+INSERT INTO T_Firewalls VALUES (1, 'FW-3C-EXTERNO');
+INSERT INTO T_Firewalls VALUES (2, 'FW-3C-INTERNO');
+INSERT INTO T_Firewalls VALUES (3, 'FW-JC-INTERNO');
+INSERT INTO T_Firewall_VLAN VALUES (1, 1, 'ethernet1/1.110', 'Perimetral', '2026-11-30 08:00:00');
+INSERT INTO T_Firewall_VLAN VALUES (2, 1, 'ethernet1/2.110', 'Interno', '2026-11-30 08:05:00');
+INSERT INTO T_Firewall_VLAN VALUES (3, 2, 'ethernet1/3.110', 'Interno', '2026-11-30 08:10:00');
+
+INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvweb01', 'srvweb01', '127.0.0.100', '01111111000000000000000001100100', 'Servidor web de pruebas');
+INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvesx01', 'NICMVHsrvesx01', '127.0.0.13', '01111111000000000000000000001101', 'Servidor ESX 01, vMotion');
+INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvapp01', 'srvapp01', '127.0.0.1', '01111111000000000000000000000001', 'Servidor de aplicaciones 01');
+INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvesx01', 'NICMsrvesx01', '127.0.0.12', '01111111000000000000000000001100', 'Servidor ESX 01, almacenamiento');
+INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvnas01', 'NFSsrvnas01', '127.0.0.20', '01111111000000000000000000010100', 'Servidor NAS 01, NFS');
