@@ -13,6 +13,9 @@ Module Program
     ' Payload of an answer packet: 4096 bytes less the 8-byte header.
     Const MaxDatosPaquete As Integer = 4088
 
+    ' The program and server name given at login and in errors.
+    Const Nombre As String = "IVTI"
+
     Private Base As SqliteConnection
 
     Sub Main(args As String())
@@ -103,13 +106,11 @@ Module Program
     Private Function LoginAck() As Byte()
         Dim salida As New MemoryStream
         Dim w As New BinaryWriter(salida)
-        Dim programa = Encoding.Unicode.GetBytes("IVTI")
         w.Write(CByte(&HAD))
-        w.Write(CUShort(1 + 4 + 1 + programa.Length + 4))
+        w.Write(CUShort(1 + 4 + 1 + 2 * Nombre.Length + 4))
         w.Write(CByte(1))
         w.Write(New Byte() {&H74, 0, 0, 4})
-        w.Write(CByte(programa.Length \ 2))
-        w.Write(programa)
+        EscribirBVarchar(w, Nombre)
         w.Write(New Byte() {15, 0, 7, 208})
         EscribirDone(w, 0, 0)
         Return salida.ToArray()
@@ -158,8 +159,7 @@ Module Program
                     w.Write(CUShort(8000))
                     w.Write(New Byte() {9, 4, &HD0, 0, &H34})
                 End If
-                w.Write(CByte(nombres(c).Length))
-                w.Write(Encoding.Unicode.GetBytes(nombres(c)))
+                EscribirBVarchar(w, nombres(c))
             Next
             For Each fila In filas
                 w.Write(CByte(&HD1))
@@ -194,17 +194,21 @@ Module Program
 
     Private Sub EscribirError(w As BinaryWriter, mensaje As String)
         Dim texto = Encoding.Unicode.GetBytes(mensaje)
-        Dim servidor = Encoding.Unicode.GetBytes("IVTI")
         w.Write(CByte(&HAA))
-        w.Write(CUShort(4 + 1 + 1 + 2 + texto.Length + 1 + servidor.Length + 1 + 4))
+        w.Write(CUShort(4 + 1 + 1 + 2 + texto.Length + 1 + 2 * Nombre.Length + 1 + 4))
         w.Write(50000)
         w.Write(CByte(1))
         w.Write(CByte(16))
         w.Write(CUShort(mensaje.Length))
         w.Write(texto)
-        w.Write(CByte(servidor.Length \ 2))
-        w.Write(servidor)
+        EscribirBVarchar(w, Nombre)
         w.Write(CByte(0))
         w.Write(1)
+    End Sub
+
+    ' A string as TDS's B_VARCHAR: its length in characters in one byte, then UTF-16.
+    Private Sub EscribirBVarchar(w As BinaryWriter, texto As String)
+        w.Write(CByte(texto.Length))
+        w.Write(Encoding.Unicode.GetBytes(texto))
     End Sub
 End Module
