@@ -157,6 +157,7 @@ Module Module1
                             Console.WriteLine("")
 
                             IP_Obtenida_En_DNS = ""
+                            Continue Do
 
                         End If
 
