@@ -128,11 +128,13 @@ Module Module1
                     Try
 
                         Dim anfitrion As IPHostEntry = System.Net.Dns.GetHostEntry(Trim(IPv4_Hostname_txt))
+                        ' The catalogue holds IPv4 addresses only, so IPv6 answers are set aside.
+                        anfitrion.AddressList = anfitrion.AddressList.Where(Function(a) a.AddressFamily = Sockets.AddressFamily.InterNetwork).ToArray
                         If anfitrion.AddressList.Count > 0 Then
 
 
 
-                            ' Only the first address returned by DNS is used.
+                            ' Only the first IPv4 address returned by DNS is used.
                             UnaIPDNS = anfitrion.AddressList(0)
                             IP_Obtenida_En_DNS = anfitrion.AddressList(0).ToString
 
@@ -288,6 +290,8 @@ Module Module1
             Try
 
                 Dim anfitrion As IPHostEntry = System.Net.Dns.GetHostEntry(args(1))
+                ' The catalogue holds IPv4 addresses only, so IPv6 answers are set aside.
+                anfitrion.AddressList = anfitrion.AddressList.Where(Function(a) a.AddressFamily = Sockets.AddressFamily.InterNetwork).ToArray
                 If anfitrion.AddressList.Count > 0 Then
 
                     Dim UnaIP As IPAddress

@@ -34,8 +34,29 @@ Public Class ServidorIvti
 
     ''' <summary>Runs VLAN.exe with the arguments given and returns what it printed.</summary>
     Public Shared Function Vlan(ParamArray argumentos As String()) As String
-        Dim inicio As New ProcessStartInfo("mono") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Return Ejecutar({"mono"}, argumentos)
+    End Function
+
+    ''' <summary>
+    ''' Runs VLAN.exe as Vlan does, in a mount namespace of its own where /etc/hosts names
+    ''' srvdoblepila with ::1 first and 127.0.0.20 after it, as a dual-stack host's DNS answer does.
+    ''' </summary>
+    Public Shared Function VlanDoblePila(ParamArray argumentos As String()) As String
+        Dim hosts = Path.GetTempFileName()
+        File.WriteAllText(hosts, "127.0.0.1 localhost" & vbLf & "::1 srvdoblepila" & vbLf & "127.0.0.20 srvdoblepila" & vbLf)
+        Try
+            Return Ejecutar({"unshare", "-m", "sh", "-c", "mount --bind ""$0"" /etc/hosts && exec ""$@""", hosts, "mono"}, argumentos)
+        Finally
+            File.Delete(hosts)
+        End Try
+    End Function
+
+    Private Shared Function Ejecutar(orden As String(), argumentos As String()) As String
+        Dim inicio As New ProcessStartInfo(orden(0)) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         inicio.Environment("LANG") = "C.UTF-8"
+        For Each argumento In orden.Skip(1)
+            inicio.ArgumentList.Add(argumento)
+        Next
         inicio.ArgumentList.Add(Path.Combine(Raiz, "src/bin/Debug/net48/VLAN.exe"))
         For Each argumento In argumentos
             inicio.ArgumentList.Add(argumento)
@@ -116,6 +137,10 @@ Public Class VLANTests
         Dim salida = Vlan("localhost")
         Assert.Contains("localhost:          127.0.0.1", salida)
         Assert.Contains("VLAN:               120", salida)
+        ' The IPv4 address is the one looked up, though DNS lists ::1 first.
+        salida = ServidorIvti.VlanDoblePila("srvdoblepila")
+        Assert.Contains("srvdoblepila:       127.0.0.20", salida)
+        Assert.Contains("VLAN:               120", salida)
         ' A label of 64 characters is refused by the resolver itself, so no query leaves the machine.
         Assert.Contains("Nombre de Host no encontrado.", Vlan(New String("n"c, 64) & ".invalid"))
     End Sub
@@ -142,13 +167,14 @@ Public Class VLANTests
     <Fact>
     Public Sub OpcionFContestaCadaLineaDelFichero()
         Dim fichero = Path.GetTempFileName()
-        File.WriteAllLines(fichero, {"127.0.1.50", "127.0.1.255", "127.0.2.999", "", "localhost"})
-        Dim salida = Vlan("-f", fichero)
+        File.WriteAllLines(fichero, {"127.0.1.50", "127.0.1.255", "127.0.2.999", "", "localhost", "srvdoblepila"})
+        Dim salida = ServidorIvti.VlanDoblePila("-f", fichero)
         File.Delete(fichero)
         Dim partes = {"IP:                 127.0.1.50", "VLAN:               110",
                       "IP:                 127.0.1.255", "No pertenece al Catálogo de VLANs",
                       "Dirección IP no válida: 127.0.2.999",
-                      "Nombre:             localhost", "IP:                 127.0.0.1", "VLAN:               120"}
+                      "Nombre:             localhost", "IP:                 127.0.0.1", "VLAN:               120",
+                      "Nombre:             srvdoblepila", "IP:                 127.0.0.20", "VLAN:               120"}
         Dim desde = 0
         For Each parte In partes
             desde = salida.IndexOf(parte, desde)
