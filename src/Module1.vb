@@ -490,7 +490,7 @@ Module Module1
                     For i As Integer = 0 To ContVLAN - 1
 
                         '                    hostname_txt, aliascompleto_txt, ip_txt
-                        AliasDatos = OMiDataSetIvti.Tables("ListaHosts").Rows(i).Item("AliasCompleto_txt".ToString)
+                        AliasDatos = OMiDataSetIvti.Tables("ListaHosts").Rows(i).Item("AliasCompleto_txt").ToString
                         If PingIP Then
                             ' Aliases starting with NFS or NICM are not pinged. NICMVH must be
                             ' excluded here because it also starts with NICM and gets its own

@@ -19,3 +19,4 @@ INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvesx01', 'NICMVHsrvesx01', 
 INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvapp01', 'srvapp01', '127.0.0.1', '01111111000000000000000000000001', 'Servidor de aplicaciones 01');
 INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvesx01', 'NICMsrvesx01', '127.0.0.12', '01111111000000000000000000001100', 'Servidor ESX 01, almacenamiento');
 INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (3, 'srvnas01', 'NFSsrvnas01', '127.0.0.20', '01111111000000000000000000010100', 'Servidor NAS 01, NFS');
+INSERT INTO [V_AP02_Host-IP_4_Consola] VALUES (1, 'srvbd01', NULL, '127.0.1.30', '01111111000000000000000100011110', 'Servidor de base de datos 01');

@@ -153,6 +153,8 @@ Public Class VLANTests
                      lineas.Select(Function(l) l.Split(" "c, StringSplitOptions.RemoveEmptyEntries)(0)).ToArray())
         Assert.Contains("srvapp01                       Servidor de aplicaciones 01", lineas(0))
         Assert.DoesNotContain("Success", salida)
+        ' A server with no alias is listed too.
+        Assert.Contains("  127.0.1.30                                        Servidor de base de datos 01", Vlan("110", "-l"))
     End Sub
 
     <Fact>
