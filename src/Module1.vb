@@ -551,7 +551,7 @@ Module Module1
         ' The argument must be a PosIPs. Its Posicion travels through the worker so the completed
         ' handler writes to the right slot.
         Dim parametros As PosIPs = CType(e.Argument, PosIPs)
-        parametros.ResultDNS = Dns.GetHostEntry(parametros.IP).ToString
+        parametros.ResultDNS = Dns.GetHostEntry(parametros.IP).HostName
         e.Result = parametros
 
     End Sub
@@ -568,7 +568,7 @@ Module Module1
     Private Sub NuevaConsultaDNS()
         ' Uses the current slot's text as the name to resolve and appends the result to that same
         ' slot.
-        ResultadosDNS(Contador) += "  " & Dns.GetHostEntry(ResultadosDNS(Contador)).ToString
+        ResultadosDNS(Contador) += "  " & Dns.GetHostEntry(ResultadosDNS(Contador)).HostName
     End Sub
 
 
