@@ -169,11 +169,12 @@ Public Class VLANTests
     <Fact>
     Public Sub OpcionFContestaCadaLineaDelFichero()
         Dim fichero = Path.GetTempFileName()
-        File.WriteAllLines(fichero, {"127.0.1.50", "127.0.1.255", "127.0.2.999", "", "localhost", "srvdoblepila"})
+        File.WriteAllLines(fichero, {"127.0.1.255", "127.0.1.50", "127.0.2.999", "", "localhost", "srvdoblepila"})
         Dim salida = ServidorIvti.VlanDoblePila("-f", fichero)
         File.Delete(fichero)
-        Dim partes = {"IP:                 127.0.1.50", "VLAN:               110",
-                      "IP:                 127.0.1.255", "No pertenece al Catálogo de VLANs",
+        ' The first line is in no VLAN, and the lines after it still find theirs.
+        Dim partes = {"IP:                 127.0.1.255", "No pertenece al Catálogo de VLANs",
+                      "IP:                 127.0.1.50", "VLAN:               110",
                       "Dirección IP no válida: 127.0.2.999",
                       "Nombre:             localhost", "IP:                 127.0.0.1", "VLAN:               120",
                       "Nombre:             srvdoblepila", "IP:                 127.0.0.20", "VLAN:               120"}

@@ -121,6 +121,7 @@ Module Program
         Dim salida As New MemoryStream
         Dim w As New BinaryWriter(salida)
         Dim nombres As New List(Of String)
+        Dim tipos As New List(Of String)
         Dim filas As New List(Of Object())
         Try
             SyncLock Base
@@ -129,6 +130,7 @@ Module Program
                     Using lector = orden.ExecuteReader()
                         For i = 0 To lector.FieldCount - 1
                             nombres.Add(lector.GetName(i))
+                            tipos.Add(lector.GetDataTypeName(i))
                         Next
                         While lector.Read()
                             Dim fila(lector.FieldCount - 1) As Object
@@ -145,8 +147,8 @@ Module Program
         End Try
 
         If nombres.Count > 0 Then
-            ' A column whose values are all integers goes as INTN, any other as NVARCHAR.
-            Dim enteros = Enumerable.Range(0, nombres.Count).Select(Function(c) filas.All(Function(f) TypeOf f(c) Is Long OrElse TypeOf f(c) Is DBNull)).ToArray()
+            ' A column of an integer type goes as INTN, any other as NVARCHAR, with or without rows.
+            Dim enteros = tipos.Select(Function(t) t.ToUpperInvariant().Contains("INT")).ToArray()
             w.Write(CByte(&H81))
             w.Write(CUShort(nombres.Count))
             For c = 0 To nombres.Count - 1
