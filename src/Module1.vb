@@ -392,7 +392,7 @@ Module Module1
 
             ' A VLAN number can match several rows, and each row is printed with its own firewalls
             ' and hosts.
-            For WLanRedWorld = 0 To OMiDataSetIvti.Tables("VLANs").Rows.Count - 1
+            For FilaVLAN = 0 To OMiDataSetIvti.Tables("VLANs").Rows.Count - 1
                 Console.WriteLine("")
                 Console.WriteLine("******************************")
 
@@ -401,21 +401,21 @@ Module Module1
                     Console.WriteLine("")
                 End If
 
-                Console.WriteLine("VLAN:               " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("vlan_id_int").ToString)
-                Console.WriteLine("Cod. Ubicación:     " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("Cod_UbicacionesSap_txt").ToString)
-                Console.WriteLine("Nombre Ubicación:   " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("Nombre_Ubicacion_txt").ToString)
-                Console.WriteLine("Descripción:        " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("DESCRIPCION_txt").ToString)
+                Console.WriteLine("VLAN:               " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("vlan_id_int").ToString)
+                Console.WriteLine("Cod. Ubicación:     " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("Cod_UbicacionesSap_txt").ToString)
+                Console.WriteLine("Nombre Ubicación:   " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("Nombre_Ubicacion_txt").ToString)
+                Console.WriteLine("Descripción:        " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("DESCRIPCION_txt").ToString)
                 Console.WriteLine("")
-                Console.WriteLine("RED:                " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("IP_RED_txt").ToString)
-                Console.WriteLine("Máscara CIDR:       " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("MASK_cidr_int").ToString)
-                Console.WriteLine("Máscara Dec:        " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("MASK_txt").ToString)
+                Console.WriteLine("RED:                " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("IP_RED_txt").ToString)
+                Console.WriteLine("Máscara CIDR:       " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("MASK_cidr_int").ToString)
+                Console.WriteLine("Máscara Dec:        " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("MASK_txt").ToString)
                 Console.WriteLine("")
-                Console.WriteLine("Primer Host:        " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("IP_DEC_Host_P_txt").ToString)
-                Console.WriteLine("Último Host:        " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("IP_DEC_Host_U_txt").ToString)
-                Console.WriteLine("Broadcast:          " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("IP_DEC_Broadcast_txt").ToString)
+                Console.WriteLine("Primer Host:        " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("IP_DEC_Host_P_txt").ToString)
+                Console.WriteLine("Último Host:        " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("IP_DEC_Host_U_txt").ToString)
+                Console.WriteLine("Broadcast:          " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("IP_DEC_Broadcast_txt").ToString)
                 Console.WriteLine("")
-                Console.WriteLine("Default Gateway:    " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("DefaultGateway_txt").ToString)
-                Console.WriteLine("Backup Gateway:     " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("BackupGateway_txt").ToString)
+                Console.WriteLine("Default Gateway:    " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("DefaultGateway_txt").ToString)
+                Console.WriteLine("Backup Gateway:     " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("BackupGateway_txt").ToString)
 
                 Dim ComplementoLinea1 As String
                 Dim ContLinea1 As String
@@ -440,7 +440,7 @@ Module Module1
 	                    from [T_Firewall_VLAN] t2 			                    
 		                    inner join T_Firewalls t3
 			                    on t2.cod_firewall=t3.[Cod_Firewall]
-                        where t2.Cod_VLAN_int=" & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("Cod_VLAN_int").ToString
+                        where t2.Cod_VLAN_int=" & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("Cod_VLAN_int").ToString
 
 
                 MiAdaptadorIvti = New System.Data.SqlClient.SqlDataAdapter(SSql, OConn_IVTI_rw)
@@ -453,11 +453,11 @@ Module Module1
                     If OMiDataSetIvti.Tables("Firewalls").Rows.Count > 1 Then
                         Console.WriteLine("Nº de Firewalls:    " & OMiDataSetIvti.Tables("Firewalls").Rows.Count.ToString)
                     End If
-                    For dddd = 0 To OMiDataSetIvti.Tables("Firewalls").Rows.Count - 1
+                    For FilaFirewall = 0 To OMiDataSetIvti.Tables("Firewalls").Rows.Count - 1
                         Console.WriteLine("")
-                        Console.WriteLine("Firewall:           " & OMiDataSetIvti.Tables("Firewalls").Rows(dddd).Item("firewall").ToString)
-                        Console.WriteLine("Interface:          " & OMiDataSetIvti.Tables("Firewalls").Rows(dddd).Item("Interface").ToString)
-                        Console.WriteLine("Fecha Sinc.:        " & OMiDataSetIvti.Tables("Firewalls").Rows(dddd).Item("Fecha_info").ToString)
+                        Console.WriteLine("Firewall:           " & OMiDataSetIvti.Tables("Firewalls").Rows(FilaFirewall).Item("firewall").ToString)
+                        Console.WriteLine("Interface:          " & OMiDataSetIvti.Tables("Firewalls").Rows(FilaFirewall).Item("Interface").ToString)
+                        Console.WriteLine("Fecha Sinc.:        " & OMiDataSetIvti.Tables("Firewalls").Rows(FilaFirewall).Item("Fecha_info").ToString)
                     Next
                     Console.WriteLine("****")
                 End If
@@ -480,7 +480,7 @@ Module Module1
 
                     ' Hosts come back ordered by binary IP text, so they are listed in address
                     ' order.
-                    SSql = "select hostname_txt, aliascompleto_txt, ip_txt,[NOMBRE_COMPLETO_txt] from [V_AP02_Host-IP_4_Consola] where Cod_VLAN_int= " & OMiDataSetIvti.Tables("VLANs").Rows(WLanRedWorld).Item("Cod_VLAN_int").ToString & " order by ipbin_txt "
+                    SSql = "select hostname_txt, aliascompleto_txt, ip_txt,[NOMBRE_COMPLETO_txt] from [V_AP02_Host-IP_4_Consola] where Cod_VLAN_int= " & OMiDataSetIvti.Tables("VLANs").Rows(FilaVLAN).Item("Cod_VLAN_int").ToString & " order by ipbin_txt "
 
                     MiAdaptadorIvti = New System.Data.SqlClient.SqlDataAdapter(SSql, OConn_IVTI_rw)
 
