@@ -674,7 +674,7 @@ Module Module1
     Public Function ConvertirABinario(ByVal DireccionIp) As String
         'Entra una IP en el formato que sea y sale en binario
 
-        Dim ipEndTostring As IPAddress = IPAddress.Parse(DireccionIp)
+        Dim UnaIP As IPAddress = IPAddress.Parse(DireccionIp)
         Dim longitud As Integer
 
         Dim IPBinaria_Octeto As String = ""
@@ -684,7 +684,7 @@ Module Module1
         ' Only the first four address bytes are read, so the output describes an IPv4 address.
         For I As Integer = 0 To 3
 
-            IPBinaria_Octeto = Convert.ToString(ipEndTostring.GetAddressBytes()(I), 2)
+            IPBinaria_Octeto = Convert.ToString(UnaIP.GetAddressBytes()(I), 2)
             ' Convert.ToString gives octets below 128 fewer than eight digits. For example, 2
             ' gives "10", which needs six leading zeros.
             longitud = 8 - Len(IPBinaria_Octeto)
