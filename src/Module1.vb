@@ -119,7 +119,6 @@ Module Module1
                 Segmento_Red = False
 
                 Dim IP_Obtenida_En_DNS As String
-                Dim UnaIPDNS As IPAddress
 
                 IP_Obtenida_En_DNS = ""
 
@@ -135,7 +134,6 @@ Module Module1
 
 
                             ' Only the first IPv4 address returned by DNS is used.
-                            UnaIPDNS = anfitrion.AddressList(0)
                             IP_Obtenida_En_DNS = anfitrion.AddressList(0).ToString
 
                             EsIP = True
@@ -294,8 +292,6 @@ Module Module1
                 anfitrion.AddressList = anfitrion.AddressList.Where(Function(a) a.AddressFamily = Sockets.AddressFamily.InterNetwork).ToArray
                 If anfitrion.AddressList.Count > 0 Then
 
-                    Dim UnaIP As IPAddress
-                    UnaIP = anfitrion.AddressList(0)
                     EsIP = True
                     DirIPBinaria = ConvertirABinario(anfitrion.AddressList(0).ToString)
                     DirIPDec = anfitrion.AddressList(0).ToString
@@ -562,7 +558,7 @@ Module Module1
         ' lookups that succeeded.
         Dim Resultado As PosIPs = e.Result
         ' ResultadosDNS has slots 0 to 2, so Posicion must stay in that range.
-        ResultadosDNS(Resultado.Posicion) = Resultado.IP.ToString & "   " & Resultado.ResultDNS.ToString
+        ResultadosDNS(Resultado.Posicion) = Resultado.IP.ToString & "   " & Resultado.ResultDNS
 
     End Sub
     Private Sub NuevaConsultaDNS()
