@@ -108,7 +108,7 @@ Module Module1
             End If
             Dim IPv4_Hostname_txt As String
             Dim File_Reader As IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(FichIPs)
-            Dim Segmento_Red As Boolean
+            Dim LineaEsHostname As Boolean
 
             ' ReadLine returns Nothing at end of file, and Trim turns that into an empty string.
             ' The last pass therefore does nothing, and the While test then ends the loop. Blank
@@ -116,7 +116,7 @@ Module Module1
             Do
                 IPv4_Hostname_txt = File_Reader.ReadLine()
 
-                Segmento_Red = False
+                LineaEsHostname = False
 
                 Dim IP_Obtenida_En_DNS As String
 
@@ -161,7 +161,7 @@ Module Module1
 
                         End If
 
-                        Segmento_Red = True
+                        LineaEsHostname = True
                     Catch ex As Exception
                         Console.WriteLine("******************************")
                         Console.WriteLine("Nombre:             " & Trim(IPv4_Hostname_txt))
@@ -176,11 +176,11 @@ Module Module1
                         Continue Do
                     End Try
                 Else
-                    Segmento_Red = False
+                    LineaEsHostname = False
                 End If
 
                 If Trim(IPv4_Hostname_txt) <> "" Then
-                    If Segmento_Red Then
+                    If LineaEsHostname Then
 
                     Else
                         Try
@@ -225,7 +225,7 @@ Module Module1
 
 
 
-                        If Segmento_Red Then
+                        If LineaEsHostname Then
                             Console.WriteLine("Nombre:             " & IPv4_Hostname_txt)
                             Console.WriteLine("IP:                 " & IP_Obtenida_En_DNS)
                         Else
