@@ -465,7 +465,7 @@ Module Module1
 
                 ' -L, -P and -LP all set this, so pinging always comes with the host list.
                 If Opciones_VLANS Then
-                    Dim ContVLAN As Integer
+                    Dim ContHosts As Integer
                     Try
                         ' Cleared per VLAN row, as for Firewalls, so hosts of an earlier row do
                         ' not carry over.
@@ -482,8 +482,8 @@ Module Module1
 
                     MiAdaptadorIvti.Fill(OMiDataSetIvti, "ListaHosts")
 
-                    ContVLAN = OMiDataSetIvti.Tables("ListaHosts").Rows.Count
-                    For i As Integer = 0 To ContVLAN - 1
+                    ContHosts = OMiDataSetIvti.Tables("ListaHosts").Rows.Count
+                    For i As Integer = 0 To ContHosts - 1
 
                         '                    hostname_txt, aliascompleto_txt, ip_txt
                         AliasDatos = OMiDataSetIvti.Tables("ListaHosts").Rows(i).Item("AliasCompleto_txt").ToString
